@@ -269,7 +269,7 @@ Public NotInheritable Class Program
         End If
 
         ' Set state of tray icon.
-        ms_tiTrayIcon.Active = ms_sbScale?.Active AndAlso ms_seScaleEmulator?.Active
+        ms_tiTrayIcon.Active = If(ms_sbScale?.Active, False) AndAlso If(ms_seScaleEmulator?.Active, False)
 
     End Sub
 
@@ -296,7 +296,7 @@ Public NotInheritable Class Program
         End If
 
         ' Set state of tray icon.
-        ms_tiTrayIcon.Active = ms_sbScale?.Active AndAlso ms_seScaleEmulator?.Active
+        ms_tiTrayIcon.Active = If(ms_sbScale?.Active, False) AndAlso If(ms_seScaleEmulator?.Active, False)
 
     End Sub
 
