@@ -455,6 +455,10 @@ Partial Public Class ScaleWedderburnRM5800Overlay
                 Next
             End If
 
+            ' One line a packet, appended to the log file in the Logs folder beside the settings.
+            Directory.CreateDirectory(SettingsContainer.LogPath)
+            File.AppendAllLines(Path.Combine(SettingsContainer.LogPath, "RM5800.log"), {strHeader & String.Join(" ", lst)})
+
         End Sub
 
         Protected Overridable Sub Dispose(disposing As Boolean)
