@@ -1,3 +1,4 @@
+<Collection(WindowsFormsThread.COLLECTION)>
 Public Class ApplicationWatcherTests
 
     ''' <summary>
@@ -12,24 +13,27 @@ Public Class ApplicationWatcherTests
 
     <Fact>
     Public Sub FollowsThePointOfSaleProgram()
-        Dim blnStarted, blnStopped As Boolean
-        Using awWatcher As New ApplicationWatcher("PlantControlSystemPOS")
-            AddHandler awWatcher.ApplicationStarted, Sub() blnStarted = True
-            AddHandler awWatcher.ApplicationStopped, Sub() blnStopped = True
-            Assert.False(awWatcher.ApplicationRunning)
+        WindowsFormsThread.Run(
+            Sub()
+                Dim blnStarted, blnStopped As Boolean
+                Using awWatcher As New ApplicationWatcher("PlantControlSystemPOS")
+                    AddHandler awWatcher.ApplicationStarted, Sub() blnStarted = True
+                    AddHandler awWatcher.ApplicationStopped, Sub() blnStopped = True
+                    Assert.False(awWatcher.ApplicationRunning)
 
-            Using pPointOfSale As Process = StartPointOfSale()
-                Assert.True(WaitFor(Function() blnStarted))
-                Assert.True(awWatcher.ApplicationRunning)
-                Using awLater As New ApplicationWatcher("PlantControlSystemPOS")
-                    Assert.True(awLater.ApplicationRunning)
+                    Using pPointOfSale As Process = StartPointOfSale()
+                        Assert.True(WaitFor(Function() blnStarted))
+                        Assert.True(awWatcher.ApplicationRunning)
+                        Using awLater As New ApplicationWatcher("PlantControlSystemPOS")
+                            Assert.True(awLater.ApplicationRunning)
+                        End Using
+
+                        pPointOfSale.StandardInput.WriteLine()
+                        Assert.True(WaitFor(Function() blnStopped))
+                        Assert.False(awWatcher.ApplicationRunning)
+                    End Using
                 End Using
-
-                pPointOfSale.StandardInput.WriteLine()
-                Assert.True(WaitFor(Function() blnStopped))
-                Assert.False(awWatcher.ApplicationRunning)
-            End Using
-        End Using
+            End Sub)
     End Sub
 
 End Class

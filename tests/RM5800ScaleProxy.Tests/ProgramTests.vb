@@ -1,14 +1,15 @@
 ''' <summary>
 ''' Program as it joins its parts, with a tray icon and watcher of its own in Program's fields.
 ''' </summary>
+<Collection(WindowsFormsThread.COLLECTION)>
 Public Class ProgramTests
     Implements IDisposable
 
     Private m_tiTrayIcon As TrayIcon
 
     ''' <summary>
-    ''' Called first in each test: the tray icon made on the test's thread installs the Windows Forms
-    ''' context there, as in Main, so the devices post their events to it.
+    ''' Called first in each test, on the Windows Forms thread, whose context the devices post their
+    ''' events to, as in Main.
     ''' </summary>
     Private Sub StartParts()
         MakeSerialPort("/dev/ttyS10")
@@ -20,11 +21,14 @@ Public Class ProgramTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        CallMember(GetType(Program), "Deactivate")
-        DirectCast(GetMember(GetType(Program), "ms_awAppWatcher"), IDisposable).Dispose()
-        SetProgramMember("ms_awAppWatcher", Nothing)
-        SetProgramMember("ms_tiTrayIcon", Nothing)
-        m_tiTrayIcon.Dispose()
+        WindowsFormsThread.Run(
+            Sub()
+                CallMember(GetType(Program), "Deactivate")
+                DirectCast(GetMember(GetType(Program), "ms_awAppWatcher"), IDisposable).Dispose()
+                SetProgramMember("ms_awAppWatcher", Nothing)
+                SetProgramMember("ms_tiTrayIcon", Nothing)
+                m_tiTrayIcon.Dispose()
+            End Sub)
     End Sub
 
     Friend Shared ReadOnly Property Emulator As ScaleEmulator
@@ -41,67 +45,80 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub EnableThenDisableSavesTheStateAndOpensThenClosesTheDevices()
-        StartParts()
-        CallMember(GetType(Program), "ms_tiTrayIcon_EnableDisableClicked", Nothing, EventArgs.Empty)
+        WindowsFormsThread.Run(
+            Sub()
+                StartParts()
+                CallMember(GetType(Program), "ms_tiTrayIcon_EnableDisableClicked", Nothing, EventArgs.Empty)
 
-        Assert.True(SettingsContainer.LoadSettings().Enabled)
-        Assert.Equal("Disable", MenuText)
-        Assert.NotNull(GetMember(GetType(Program), "ms_sbScale"))
-        Assert.True(WaitFor(Function() Emulator IsNot Nothing AndAlso Emulator.Active))
-        Dim seOpened As ScaleEmulator = Emulator
+                Assert.True(SettingsContainer.LoadSettings().Enabled)
+                Assert.Equal("Disable", MenuText)
+                Assert.NotNull(GetMember(GetType(Program), "ms_sbScale"))
+                Assert.True(WaitFor(Function() Emulator IsNot Nothing AndAlso Emulator.Active))
+                Dim seOpened As ScaleEmulator = Emulator
 
-        CallMember(GetType(Program), "ms_tiTrayIcon_EnableDisableClicked", Nothing, EventArgs.Empty)
+                CallMember(GetType(Program), "ms_tiTrayIcon_EnableDisableClicked", Nothing, EventArgs.Empty)
 
-        Assert.False(SettingsContainer.LoadSettings().Enabled)
-        Assert.Equal("Enable", MenuText)
-        Assert.Null(GetMember(GetType(Program), "ms_sbScale"))
-        Assert.Null(Emulator)
-        Assert.False(seOpened.Active)
+                Assert.False(SettingsContainer.LoadSettings().Enabled)
+                Assert.Equal("Enable", MenuText)
+                Assert.Null(GetMember(GetType(Program), "ms_sbScale"))
+                Assert.Null(Emulator)
+                Assert.False(seOpened.Active)
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub SettingsOkReopensTheEmulatorOnTheNewPort()
-        StartParts()
-        CallMember(GetType(Program), "Activate")
-        Dim seOld As ScaleEmulator = Emulator
+        WindowsFormsThread.Run(
+            Sub()
+                StartParts()
+                CallMember(GetType(Program), "Activate")
+                Dim seOld As ScaleEmulator = Emulator
 
-        CallMember(GetType(Program), "ms_tiTrayIcon_SettingsClicked", Nothing, EventArgs.Empty)
-        Dim frmForm As Form = GetMember(GetType(Program), "ms_frmSettings")
-        DirectCast(frmForm.Controls("cmbOutputComPort"), ComboBox).SelectedItem = "/dev/ttyS11"
-        DirectCast(frmForm.Controls("butOk"), Button).PerformClick()
+                CallMember(GetType(Program), "ms_tiTrayIcon_SettingsClicked", Nothing, EventArgs.Empty)
+                Dim frmForm As Form = GetMember(GetType(Program), "ms_frmSettings")
+                DirectCast(frmForm.Controls("cmbOutputComPort"), ComboBox).SelectedItem = "/dev/ttyS11"
+                DirectCast(frmForm.Controls("butOk"), Button).PerformClick()
 
-        Assert.True(WaitFor(Function() GetMember(GetType(Program), "ms_frmSettings") Is Nothing))
-        Assert.False(seOld.Active)
-        Assert.Equal("/dev/ttyS11", Emulator.OutputPort)
-        Assert.True(WaitFor(Function() Emulator.Active))
+                Assert.True(WaitFor(Function() GetMember(GetType(Program), "ms_frmSettings") Is Nothing))
+                Assert.False(seOld.Active)
+                Assert.Equal("/dev/ttyS11", Emulator.OutputPort)
+                Assert.True(WaitFor(Function() Emulator.Active))
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub DeactivateWithNothingOpenLeavesTheIconInactive()
-        StartParts()
-        m_tiTrayIcon.Active = True
+        WindowsFormsThread.Run(
+            Sub()
+                StartParts()
+                m_tiTrayIcon.Active = True
 
-        CallMember(GetType(Program), "Deactivate")
+                CallMember(GetType(Program), "Deactivate")
 
-        Assert.False(m_tiTrayIcon.Active)
+                Assert.False(m_tiTrayIcon.Active)
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub DevicesAreReleasedWhileThePointOfSaleProgramRuns()
-        StartParts()
-        CallMember(GetType(Program), "Activate")
+        WindowsFormsThread.Run(
+            Sub()
+                StartParts()
+                CallMember(GetType(Program), "Activate")
 
-        Using pPointOfSale As Process = ApplicationWatcherTests.StartPointOfSale()
-            Assert.True(WaitFor(Function() Emulator Is Nothing))
-            Assert.Null(GetMember(GetType(Program), "ms_sbScale"))
+                Using pPointOfSale As Process = ApplicationWatcherTests.StartPointOfSale()
+                    Assert.True(WaitFor(Function() Emulator Is Nothing))
+                    Assert.Null(GetMember(GetType(Program), "ms_sbScale"))
 
-            pPointOfSale.StandardInput.WriteLine()
-            Assert.True(WaitFor(Function() Emulator IsNot Nothing AndAlso Emulator.Active))
-        End Using
+                    pPointOfSale.StandardInput.WriteLine()
+                    Assert.True(WaitFor(Function() Emulator IsNot Nothing AndAlso Emulator.Active))
+                End Using
+            End Sub)
     End Sub
 
 End Class
 
+<Collection(WindowsFormsThread.COLLECTION)>
 Public Class ProgramMainTests
 
     ''' <summary>
@@ -131,29 +148,32 @@ Public Class ProgramMainTests
 
     <Fact>
     Public Sub MainShowsTheTrayOpensTheSavedPortAndExitClosesItWithoutAnErrorDialog()
-        MakeSerialPort("/dev/ttyS10")
-        Call New SettingsContainer With {.OutputComPort = "/dev/ttyS10", .OutputFormat = OutputFormat.SingleLine, .Enabled = True}.SaveSettings()
-        Dim seEmulator As ScaleEmulator = Nothing
-        Dim strMenu As String = Nothing, blnIconVisible As Boolean, intWatchdogInterval As Integer
+        WindowsFormsThread.Run(
+            Sub()
+                MakeSerialPort("/dev/ttyS10")
+                Call New SettingsContainer With {.OutputComPort = "/dev/ttyS10", .OutputFormat = OutputFormat.SingleLine, .Enabled = True}.SaveSettings()
+                Dim seEmulator As ScaleEmulator = Nothing
+                Dim strMenu As String = Nothing, blnIconVisible As Boolean, intWatchdogInterval As Integer
 
-        Dim strDialogs As String = RunMain(
-            Function()
-                Dim niIcon As NotifyIcon = GetMember(GetMember(GetType(Program), "ms_tiTrayIcon"), "m_niTrayIcon")
-                blnIconVisible = niIcon.Visible
-                strMenu = String.Join("|", niIcon.ContextMenuStrip.Items.Cast(Of ToolStripItem).Select(Function(tsiItem) tsiItem.Text))
-                Dim tWatchdog As Timer = GetMember(GetType(Program), "ms_tWatchdog")
-                intWatchdogInterval = If(tWatchdog.Enabled, tWatchdog.Interval, 0)
-                seEmulator = ProgramTests.Emulator
-                Return seEmulator IsNot Nothing AndAlso seEmulator.Active
-            End Function)
+                Dim strDialogs As String = RunMain(
+                    Function()
+                        Dim niIcon As NotifyIcon = GetMember(GetMember(GetType(Program), "ms_tiTrayIcon"), "m_niTrayIcon")
+                        blnIconVisible = niIcon.Visible
+                        strMenu = String.Join("|", niIcon.ContextMenuStrip.Items.Cast(Of ToolStripItem).Select(Function(tsiItem) tsiItem.Text))
+                        Dim tWatchdog As Timer = GetMember(GetType(Program), "ms_tWatchdog")
+                        intWatchdogInterval = If(tWatchdog.Enabled, tWatchdog.Interval, 0)
+                        seEmulator = ProgramTests.Emulator
+                        Return seEmulator IsNot Nothing AndAlso seEmulator.Active
+                    End Function)
 
-        Assert.True(blnIconVisible)
-        Assert.Equal("&Settings...||Disable||E&xit", strMenu)
-        Assert.Equal(5000, intWatchdogInterval)
-        Assert.Equal(OutputFormat.SingleLine, seEmulator.OutputFormat)
-        Assert.Equal("", strDialogs)
-        Assert.False(seEmulator.Active)
-        Assert.Null(GetMember(GetType(Program), "ms_tiTrayIcon"))
+                Assert.True(blnIconVisible)
+                Assert.Equal("&Settings...||Disable||E&xit", strMenu)
+                Assert.Equal(5000, intWatchdogInterval)
+                Assert.Equal(OutputFormat.SingleLine, seEmulator.OutputFormat)
+                Assert.Equal("", strDialogs)
+                Assert.False(seEmulator.Active)
+                Assert.Null(GetMember(GetType(Program), "ms_tiTrayIcon"))
+            End Sub)
     End Sub
 
 End Class

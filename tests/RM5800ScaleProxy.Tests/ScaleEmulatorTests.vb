@@ -1,3 +1,4 @@
+<Collection(WindowsFormsThread.COLLECTION)>
 Public Class ScaleEmulatorTests
 
     <Theory>
@@ -30,20 +31,23 @@ Public Class ScaleEmulatorTests
 
     <Fact>
     Public Sub WatchdogOpensAPortThatAppearedLater()
-        RunBash("pkill -f link=/dev/ttyS1[2],raw; sleep 0.3")
-        Try
-            Using seEmulator As New ScaleEmulator("/dev/ttyS12", OutputFormat.SingleLine)
-                Assert.False(seEmulator.Active)
+        WindowsFormsThread.Run(
+            Sub()
+                RunBash("pkill -f link=/dev/ttyS1[2],raw; sleep 0.3")
+                Try
+                    Using seEmulator As New ScaleEmulator("/dev/ttyS12", OutputFormat.SingleLine)
+                        Assert.False(seEmulator.Active)
 
-                Dim strReadEnd As String = MakeSerialPort("/dev/ttyS12")
-                seEmulator.OnWatchdog()
+                        Dim strReadEnd As String = MakeSerialPort("/dev/ttyS12")
+                        seEmulator.OnWatchdog()
 
-                Assert.True(WaitFor(Function() seEmulator.Active))
-                Assert.Contains("ST,NT,+0000.00  kg", ReadSerial(strReadEnd, 600))
-            End Using
-        Finally
-            RunBash("pkill -f link=/dev/ttyS1[2],raw")
-        End Try
+                        Assert.True(WaitFor(Function() seEmulator.Active))
+                        Assert.Contains("ST,NT,+0000.00  kg", ReadSerial(strReadEnd, 600))
+                    End Using
+                Finally
+                    RunBash("pkill -f link=/dev/ttyS1[2],raw")
+                End Try
+            End Sub)
     End Sub
 
 End Class

@@ -1,6 +1,58 @@
 ' The tests share the settings files, Program's fields and the serial ports, so they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
+''' <summary>
+''' The tests that use Windows Forms share one thread, made before any of them runs.
+''' </summary>
+<CollectionDefinition(WindowsFormsThread.COLLECTION)>
+Public Class WindowsFormsCollection
+    Implements ICollectionFixture(Of WindowsFormsThread)
+End Class
+
+''' <summary>
+''' One long-lived thread that is the first in the process to use Windows Forms, as Main's thread is
+''' in the program: under Mono, Application.Exit ends Application.Run only on that thread, while xunit
+''' runs each test on a thread-pool thread of its own choosing.
+''' </summary>
+Public NotInheritable Class WindowsFormsThread
+    Public Const COLLECTION As String = "Windows Forms"
+    Private Shared ReadOnly ms_bcWork As New Concurrent.BlockingCollection(Of Action)
+
+    Public Sub New()
+        Dim thrWindowsForms As New Threading.Thread(
+            Sub()
+                For Each actWork As Action In ms_bcWork.GetConsumingEnumerable()
+                    actWork()
+                Next
+            End Sub) With {.IsBackground = True}
+        thrWindowsForms.SetApartmentState(Threading.ApartmentState.STA)
+        thrWindowsForms.Start()
+        ' A control made first, so that Windows Forms and its synchronization context belong to the thread.
+        Run(Function() New Control().Handle)
+    End Sub
+
+    ''' <summary>
+    ''' Runs a test body on the thread and waits for it; an exception that it throws is thrown here.
+    ''' </summary>
+    Public Shared Sub Run(actBody As Action)
+        Dim exError As Exception = Nothing
+        Using mreDone As New Threading.ManualResetEventSlim()
+            ms_bcWork.Add(
+                Sub()
+                    Try
+                        actBody()
+                    Catch ex As Exception
+                        exError = ex
+                    Finally
+                        mreDone.Set()
+                    End Try
+                End Sub)
+            mreDone.Wait()
+        End Using
+        If exError IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(exError).Throw()
+    End Sub
+End Class
+
 Friend Module TestHelpers
 
     Private Const FLAGS As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Static Or BindingFlags.Instance
