@@ -91,10 +91,6 @@ Public Class NamedPipeClient
 			' Dispose of pipe
 			m_npcsPipe?.Dispose()
 			m_npcsPipe = Nothing
-
-			' Dispose of receive buffer
-			m_ctbReceiveBuffer?.Dispose()
-			m_ctbReceiveBuffer = Nothing
 		End If
 
 	End Sub
@@ -191,9 +187,12 @@ Public Class NamedPipeClient
 				m_areDataReady.Set()
 
 			Catch
-				' Assume pipe has been closed, so disconnect
-				Disconnect()
-				RaiseEvent Disconnected(Me, EventArgs.Empty)
+				' Assume pipe has been closed, so disconnect, unless the caller's Disconnect ended
+				' this read, or a Disconnect and Connect have already replaced its pipe.
+				If m_blnConnected AndAlso npcsPipe Is m_npcsPipe Then
+					Disconnect()
+					RaiseEvent Disconnected(Me, EventArgs.Empty)
+				End If
 
 				' Clear pipe from pipe stream so we will not start another read operation.
 				' This is done because the shutdown process for the pipe could be already 
@@ -218,6 +217,11 @@ Public Class NamedPipeClient
 		If Not m_blnDisposed Then
 			If disposing Then
 				Disconnect()
+
+				' The receive buffer is kept until here, so bytes received before a disconnect
+				' can still be read.
+				m_ctbReceiveBuffer?.Dispose()
+				m_ctbReceiveBuffer = Nothing
 
 				m_areDataReady?.Dispose()
 				m_areDataReady = Nothing

@@ -232,12 +232,16 @@ Partial Public Class ScaleWedderburnRM5800Overlay
             ' Connected reads false.
             If Not m_blnReconnect Then Return
 
+            m_cdpProtocol?.Dispose()
             m_npcPipe?.Disconnect()
+            m_npcPipe?.Dispose()
             m_npcPipe = Nothing
 
             Try
                 m_npcPipe = New NamedPipeClient(m_strPipeName)
                 m_npcPipe.Connect(CONNECT_TIMEOUT_MS)
+                ' The packetizer is given the reopened pipe.
+                m_cdpProtocol = New CheckoutDialogPacketizer(m_npcPipe)
             Catch
             End Try
         End Sub
@@ -560,7 +564,10 @@ Partial Public Class ScaleWedderburnRM5800Overlay
                     ' the driver and marks the proxy inactive.
                     m_rsdScaleDriver.SetValues(0, 0)
 
-                    m_mEnquireMutex = New Mutex(False)
+                    ' A reconnect keeps the mutex, which a poll still running may hold, and replaces
+                    ' the timer of the lost connection.
+                    If m_mEnquireMutex Is Nothing Then m_mEnquireMutex = New Mutex(False)
+                    m_tEnquireTimer?.Dispose()
                     ' The first poll fires 100 ms after connecting and then every 100 ms.
                     m_tEnquireTimer = New System.Threading.Timer(AddressOf OnEnquireTimer, Nothing, READ_TIMER_MS, READ_TIMER_MS)
 
@@ -629,8 +636,9 @@ Partial Public Class ScaleWedderburnRM5800Overlay
                             ssStatus = ScaleStatus.Overflow
 
                         Case RM5800StatusEnum.Unstable
+                            ' Status-only data, whose weight is 0, so it is no valid reading.
                             decWeight = srdScaleData.Weight
-                            ssStatus = ScaleStatus.Valid
+                            ssStatus = ScaleStatus.Offline
                     End Select
                 Catch
                     decWeight = 0

@@ -12,11 +12,16 @@ Public Class ScaleProtocolTests
     ''' Answers each request that it reads with the next reply, and keeps the requests.
     ''' </summary>
     Private Class ScalePeer
-        Public ReadOnly Name As String = "rm5800test" & Guid.NewGuid().ToString("N")
+        Public ReadOnly Name As String
         Public ReadOnly Requests As New List(Of String)
         Private ReadOnly m_thrServer As Threading.Thread
 
         Public Sub New(ParamArray astrReplies() As String)
+            Me.New(NewPipeName(), astrReplies)
+        End Sub
+
+        Public Sub New(strName As String, astrReplies As String())
+            Name = strName
             Dim nssPipe As New NamedPipeServerStream(Name, PipeDirection.InOut, 1, PipeTransmissionMode.Byte, PipeOptions.Asynchronous)
             m_thrServer = New Threading.Thread(
                 Sub()
@@ -45,6 +50,25 @@ Public Class ScaleProtocolTests
         End Sub
     End Class
 
+    Private Shared Function NewPipeName() As String
+        Return "rm5800test" & Guid.NewGuid().ToString("N")
+    End Function
+
+    ''' <summary>
+    ''' Makes a pipe of the name, has the client connect to it and returns the server end.
+    ''' </summary>
+    Private Shared Function Serve(strName As String, actConnect As Action) As NamedPipeServerStream
+        Dim nssPipe As New NamedPipeServerStream(strName, PipeDirection.InOut, 1, PipeTransmissionMode.Byte, PipeOptions.Asynchronous)
+        Dim arWait As IAsyncResult = nssPipe.BeginWaitForConnection(Nothing, Nothing)
+        actConnect()
+        nssPipe.EndWaitForConnection(arWait)
+        Return nssPipe
+    End Function
+
+    Private Shared Function NewDriver(strName As String) As Object
+        Return Activator.CreateInstance(ms_tOverlay.GetNestedType("RM5800ScaleDriver", BindingFlags.NonPublic), strName)
+    End Function
+
     Private Shared Function Frame(ParamArray astrFields() As String) As String
         Return STX & String.Join(ESC, astrFields) & ETX
     End Function
@@ -53,7 +77,7 @@ Public Class ScaleProtocolTests
     ''' Connects a driver to the peer, calls one of its methods, then disconnects it.
     ''' </summary>
     Private Shared Function RunDriver(spPeer As ScalePeer, strMethod As String, ParamArray aobjArgs() As Object) As Object
-        Dim objDriver As Object = Activator.CreateInstance(ms_tOverlay.GetNestedType("RM5800ScaleDriver", BindingFlags.NonPublic), spPeer.Name)
+        Dim objDriver As Object = NewDriver(spPeer.Name)
         Try
             CallMember(objDriver, "Connect")
             Return CallMember(objDriver, strMethod, aobjArgs)
@@ -116,6 +140,52 @@ Public Class ScaleProtocolTests
 
         Assert.Equal({"Send: EOT STX 30 33 ESC 30 30 30 31 39 39 ESC 30 30 31 35 ETX", "Receive: ACK"},
                      File.ReadAllLines(Path.Combine(SettingsContainer.LogPath, "RM5800.log")))
+    End Sub
+
+    <Fact>
+    Public Sub ADriverWhosePipeDroppedReadsThroughThePipeThatItReopened()
+        Dim strName As String = NewPipeName()
+        Dim objDriver As Object = NewDriver(strName)
+        Dim spPeer As ScalePeer = Nothing
+        Try
+            Dim objDropped As Object
+            Using nssDropped As NamedPipeServerStream = Serve(strName, Sub() CallMember(objDriver, "Connect"))
+                objDropped = GetMember(objDriver, "m_npcPipe")
+            End Using
+            spPeer = New ScalePeer(strName, {Frame("02", "3", "1250", "399", "499")})
+            Assert.True(Threading.SpinWait.SpinUntil(Function() GetMember(objDriver, "m_npcPipe") IsNot objDropped AndAlso GetMember(objDriver, "Connected"), 5000))
+
+            Assert.Equal(1.25D, GetMember(CallMember(objDriver, "ReadScale"), "Weight"))
+        Finally
+            DirectCast(objDriver, IDisposable).Dispose()
+            spPeer?.Finish()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ThePipeClientKeepsWhatArrivedBeforeThePeerClosedAndIgnoresAReplacedPipe()
+        Dim strName As String = NewPipeName()
+        Dim intDisconnected As Integer
+        Using npcPipe As New NamedPipeClient(strName)
+            AddHandler npcPipe.Disconnected, Sub() Threading.Interlocked.Increment(intDisconnected)
+            Using nssPipe As NamedPipeServerStream = Serve(strName, Sub() npcPipe.Connect(1000))
+                nssPipe.Write({7, 8}, 0, 2)
+            End Using
+            Assert.True(Threading.SpinWait.SpinUntil(Function() Not npcPipe.Connected, 5000))
+            Assert.Equal({7, 8}, {npcPipe.ReadByte(1000), npcPipe.ReadByte(1000)})
+
+            ' A pipe that the caller closes and opens again is left open by the old pipe's read.
+            Using nssPipe As NamedPipeServerStream = Serve(strName, Sub() npcPipe.Connect(1000))
+                npcPipe.Disconnect()
+            End Using
+            Using nssPipe As NamedPipeServerStream = Serve(strName, Sub() npcPipe.Connect(1000))
+                Threading.Thread.Sleep(300)
+                nssPipe.Write({9}, 0, 1)
+                Assert.Equal(9, npcPipe.ReadByte(1000))
+                Assert.True(npcPipe.Connected)
+                Assert.Equal(1, intDisconnected)
+            End Using
+        End Using
     End Sub
 
 End Class
