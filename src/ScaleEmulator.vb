@@ -142,12 +142,12 @@ Public Class ScaleEmulator
     Private Sub Deactivate()
         Me.m_mreThreadExit.Set()
 
-        ' Waits up to 100 ms for the thread to report exit. The thread reference is cleared
-        ' only when this wait times out.
-        If Not Me.m_mreThreadExited.WaitOne(100) Then
+        ' Waits up to 100 ms for the thread to report exit, and aborts it if it does not. The output
+        ' thread, which calls this as it ends, does not wait for itself.
+        If Thread.CurrentThread IsNot Me.m_tOutputThread AndAlso Not Me.m_mreThreadExited.WaitOne(100) Then
             Me.m_tOutputThread?.Abort()
-            Me.m_tOutputThread = Nothing
         End If
+        Me.m_tOutputThread = Nothing
 
         Me.m_spPort?.Close()
         Me.m_spPort?.Dispose()

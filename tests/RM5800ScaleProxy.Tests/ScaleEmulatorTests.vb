@@ -30,7 +30,7 @@ Public Class ScaleEmulatorTests
     End Sub
 
     <Fact>
-    Public Sub WatchdogOpensAPortThatAppearedLater()
+    Public Sub WatchdogOpensAPortThatAppearedLaterOrFailed()
         WindowsFormsThread.Run(
             Sub()
                 RunBash("pkill -f link=/dev/ttyS1[2],raw; sleep 0.3")
@@ -39,6 +39,15 @@ Public Class ScaleEmulatorTests
                         Assert.False(seEmulator.Active)
 
                         Dim strReadEnd As String = MakeSerialPort("/dev/ttyS12")
+                        seEmulator.OnWatchdog()
+
+                        Assert.True(WaitFor(Function() seEmulator.Active))
+                        Assert.Contains("ST,NT,+0000.00  kg", ReadSerial(strReadEnd, 600))
+
+                        ' A port that fails while frames are written is let go at once, and opened again.
+                        RunBash("pkill -f link=/dev/ttyS1[2],raw; sleep 0.3")
+                        Assert.True(WaitFor(Function() Not seEmulator.Active, 1000))
+                        strReadEnd = MakeSerialPort("/dev/ttyS12")
                         seEmulator.OnWatchdog()
 
                         Assert.True(WaitFor(Function() seEmulator.Active))
