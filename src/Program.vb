@@ -34,7 +34,7 @@ Public NotInheritable Class Program
 
             ' Initialise application watcher.
             ms_awAppWatcher = New ApplicationWatcher("PlantControlSystemPOS")
-            ms_tiTrayIcon.Enabled2 = ms_awAppWatcher.ApplicationRunning
+            ms_tiTrayIcon.Enabled2 = Not ms_awAppWatcher.ApplicationRunning
             If (Settings.Enabled) Then
 
                 ' Activate the proxy.
@@ -157,9 +157,9 @@ Public NotInheritable Class Program
         ' Only OK reopens the devices, so a new port or format takes effect without a restart.
         If ms_frmSettings.DialogResult = DialogResult.OK Then
 
-            ' Re-activate scale proxy with updated settings.
+            ' Re-activate scale proxy with updated settings, if it is enabled.
             Deactivate()
-            Activate()
+            If (Settings.Enabled) Then Activate()
 
         End If
 
@@ -175,7 +175,7 @@ Public NotInheritable Class Program
         ' Weights that arrive while no emulator is open are dropped.
         If Not ms_seScaleEmulator Is Nothing Then
 
-            ms_seScaleEmulator.UpdateWeight(e.WeightKg, e.Status)
+            ms_seScaleEmulator?.UpdateWeight(e.WeightKg, e.Status)
 
         End If
 
@@ -208,7 +208,7 @@ Public NotInheritable Class Program
     Private Shared Sub Devices_ActiveChanged(sender As Object, e As EventArgs) Handles ms_seScaleEmulator.ActiveChanged, ms_sbScale.ActiveChanged
 
         ' Set state of tray icon.
-        ms_tiTrayIcon.Active = ms_sbScale.Active AndAlso ms_seScaleEmulator.Active
+        ms_tiTrayIcon.Active = If(ms_sbScale?.Active, False) AndAlso If(ms_seScaleEmulator?.Active, False)
 
     End Sub
 
@@ -230,8 +230,8 @@ Public NotInheritable Class Program
         ' Update tray icon to say that the application is not running.
         ms_tiTrayIcon.Enabled2 = True
 
-        ' Activate the proxy.
-        Activate()
+        ' Activate the proxy, if it is enabled.
+        If (Settings.Enabled) Then Activate()
 
     End Sub
 

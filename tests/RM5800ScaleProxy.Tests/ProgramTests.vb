@@ -66,20 +66,25 @@ Public Class ProgramTests
             End Sub)
     End Sub
 
+    Private Shared Sub ChoosePortInSettings(strPort As String)
+        CallMember(GetType(Program), "ms_tiTrayIcon_SettingsClicked", Nothing, EventArgs.Empty)
+        Dim frmForm As Form = GetMember(GetType(Program), "ms_frmSettings")
+        DirectCast(frmForm.Controls("cmbOutputComPort"), ComboBox).SelectedItem = strPort
+        DirectCast(frmForm.Controls("butOk"), Button).PerformClick()
+        Assert.True(WaitFor(Function() GetMember(GetType(Program), "ms_frmSettings") Is Nothing))
+    End Sub
+
     <Fact>
     Public Sub SettingsOkReopensTheEmulatorOnTheNewPort()
         WindowsFormsThread.Run(
             Sub()
                 StartParts()
+                Settings.Enabled = True
                 CallMember(GetType(Program), "Activate")
                 Dim seOld As ScaleEmulator = Emulator
 
-                CallMember(GetType(Program), "ms_tiTrayIcon_SettingsClicked", Nothing, EventArgs.Empty)
-                Dim frmForm As Form = GetMember(GetType(Program), "ms_frmSettings")
-                DirectCast(frmForm.Controls("cmbOutputComPort"), ComboBox).SelectedItem = "/dev/ttyS11"
-                DirectCast(frmForm.Controls("butOk"), Button).PerformClick()
+                ChoosePortInSettings("/dev/ttyS11")
 
-                Assert.True(WaitFor(Function() GetMember(GetType(Program), "ms_frmSettings") Is Nothing))
                 Assert.False(seOld.Active)
                 Assert.Equal("/dev/ttyS11", Emulator.OutputPort)
                 Assert.True(WaitFor(Function() Emulator.Active))
@@ -87,13 +92,46 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub DeactivateWithNothingOpenLeavesTheIconInactive()
+    Public Sub SettingsOkWhileDisabledLeavesTheDevicesClosed()
+        WindowsFormsThread.Run(
+            Sub()
+                StartParts()
+
+                ChoosePortInSettings("/dev/ttyS11")
+
+                Assert.Null(Emulator)
+            End Sub)
+    End Sub
+
+    Private Class ActiveScale
+        Inherits ScaleBase
+
+        Public Overrides ReadOnly Property Active As Boolean
+            Get
+                Return True
+            End Get
+        End Property
+
+        Public Overrides Sub OnWatchdog()
+        End Sub
+
+        Protected Overrides Sub Dispose(disposing As Boolean)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub TheIconIsInactiveWhileADeviceIsMissing()
         WindowsFormsThread.Run(
             Sub()
                 StartParts()
                 m_tiTrayIcon.Active = True
 
                 CallMember(GetType(Program), "Deactivate")
+
+                Assert.False(m_tiTrayIcon.Active)
+
+                SetProgramMember("ms_sbScale", New ActiveScale())
+                CallMember(GetType(Program), "Devices_ActiveChanged", Nothing, EventArgs.Empty)
 
                 Assert.False(m_tiTrayIcon.Active)
             End Sub)
@@ -104,6 +142,7 @@ Public Class ProgramTests
         WindowsFormsThread.Run(
             Sub()
                 StartParts()
+                Settings.Enabled = True
                 CallMember(GetType(Program), "Activate")
 
                 Using pPointOfSale As Process = ApplicationWatcherTests.StartPointOfSale()
@@ -113,6 +152,24 @@ Public Class ProgramTests
                     pPointOfSale.StandardInput.WriteLine()
                     Assert.True(WaitFor(Function() Emulator IsNot Nothing AndAlso Emulator.Active))
                 End Using
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub DevicesStayClosedWhenThePointOfSaleProgramStopsWhileDisabled()
+        WindowsFormsThread.Run(
+            Sub()
+                StartParts()
+                Dim awWatcher As ApplicationWatcher = GetMember(GetType(Program), "ms_awAppWatcher")
+
+                Using pPointOfSale As Process = ApplicationWatcherTests.StartPointOfSale()
+                    Assert.True(WaitFor(Function() awWatcher.ApplicationRunning))
+
+                    pPointOfSale.StandardInput.WriteLine()
+                    Assert.True(WaitFor(Function() Not awWatcher.ApplicationRunning))
+                End Using
+
+                Assert.Null(Emulator)
             End Sub)
     End Sub
 
@@ -153,12 +210,13 @@ Public Class ProgramMainTests
                 MakeSerialPort("/dev/ttyS10")
                 Call New SettingsContainer With {.OutputComPort = "/dev/ttyS10", .OutputFormat = OutputFormat.SingleLine, .Enabled = True}.SaveSettings()
                 Dim seEmulator As ScaleEmulator = Nothing
-                Dim strMenu As String = Nothing, blnIconVisible As Boolean, intWatchdogInterval As Integer
+                Dim strMenu As String = Nothing, blnIconVisible, blnNoPointOfSale As Boolean, intWatchdogInterval As Integer
 
                 Dim strDialogs As String = RunMain(
                     Function()
                         Dim niIcon As NotifyIcon = GetMember(GetMember(GetType(Program), "ms_tiTrayIcon"), "m_niTrayIcon")
                         blnIconVisible = niIcon.Visible
+                        blnNoPointOfSale = GetMember(GetType(Program), "ms_tiTrayIcon").Enabled2
                         strMenu = String.Join("|", niIcon.ContextMenuStrip.Items.Cast(Of ToolStripItem).Select(Function(tsiItem) tsiItem.Text))
                         Dim tWatchdog As Timer = GetMember(GetType(Program), "ms_tWatchdog")
                         intWatchdogInterval = If(tWatchdog.Enabled, tWatchdog.Interval, 0)
@@ -167,6 +225,7 @@ Public Class ProgramMainTests
                     End Function)
 
                 Assert.True(blnIconVisible)
+                Assert.True(blnNoPointOfSale)
                 Assert.Equal("&Settings...||Disable||E&xit", strMenu)
                 Assert.Equal(5000, intWatchdogInterval)
                 Assert.Equal(OutputFormat.SingleLine, seEmulator.OutputFormat)
