@@ -528,8 +528,9 @@ Public Class ScaleWedderburnRM5800
         ' Start timer
         swTimer.Start()
 
-        ' Loop until timeout or no more responses
-        Do While (m_areResponseReceived.WaitOne(intTimeout - intElapsed))
+        ' Loop until timeout or no more responses. The queue is checked before each wait, since
+        ' one signal can stand for several replies.
+        Do
 
             ' Lock response queue
             SyncLock m_qResponseQueue
@@ -541,7 +542,7 @@ Public Class ScaleWedderburnRM5800
                     Return m_qResponseQueue.Dequeue()
                 End If
             End SyncLock
-        Loop
+        Loop While (m_areResponseReceived.WaitOne(intTimeout - intElapsed))
 
         Return Nothing
 

@@ -189,6 +189,7 @@ Public Class TrayIcon
                     tsiItem.Dispose()
                 Next
 
+                Me.m_niTrayIcon.ContextMenuStrip.Dispose()
                 Me.m_niTrayIcon.Dispose()
                 Me.m_niTrayIcon = Nothing
             End If
