@@ -30,11 +30,11 @@ Public NotInheritable Class Program
 
             ' Initialise tray icon.
             ms_tiTrayIcon = New TrayIcon()
-            ms_tiTrayIcon.Enabled1 = Settings.Enabled
+            ms_tiTrayIcon.Enabled = Settings.Enabled
 
             ' Initialise application watcher.
             ms_awAppWatcher = New ApplicationWatcher("PlantControlSystemPOS")
-            ms_tiTrayIcon.Enabled2 = Not ms_awAppWatcher.ApplicationRunning
+            ms_tiTrayIcon.ApplicationStopped = Not ms_awAppWatcher.ApplicationRunning
             If (Settings.Enabled) Then
 
                 ' Activate the proxy.
@@ -128,7 +128,7 @@ Public NotInheritable Class Program
         Settings.SaveSettings()
 
         ' Update tray icon.
-        ms_tiTrayIcon.Enabled1 = Settings.Enabled
+        ms_tiTrayIcon.Enabled = Settings.Enabled
 
         If (Settings.Enabled) Then
 
@@ -173,11 +173,7 @@ Public NotInheritable Class Program
     Private Shared Sub ms_sbScale_WeightObtained(sender As Object, e As ScaleEventArgs) Handles ms_sbScale.WeightObtained
 
         ' Weights that arrive while no emulator is open are dropped.
-        If Not ms_seScaleEmulator Is Nothing Then
-
-            ms_seScaleEmulator?.UpdateWeight(e.WeightKg, e.Status)
-
-        End If
+        ms_seScaleEmulator?.UpdateWeight(e.WeightKg, e.Status)
 
     End Sub
 
@@ -218,7 +214,7 @@ Public NotInheritable Class Program
     Private Shared Sub ms_awAppWatcher_ApplicationStarted(sender As Object, e As EventArgs) Handles ms_awAppWatcher.ApplicationStarted
 
         ' Update tray icon to say that the application is running.
-        ms_tiTrayIcon.Enabled2 = False
+        ms_tiTrayIcon.ApplicationStopped = False
 
         ' Deactivate the proxy.
         Deactivate()
@@ -228,7 +224,7 @@ Public NotInheritable Class Program
     Private Shared Sub ms_awAppWatcher_ApplicationStopped(sender As Object, e As EventArgs) Handles ms_awAppWatcher.ApplicationStopped
 
         ' Update tray icon to say that the application is not running.
-        ms_tiTrayIcon.Enabled2 = True
+        ms_tiTrayIcon.ApplicationStopped = True
 
         ' Activate the proxy, if it is enabled.
         If (Settings.Enabled) Then Activate()
@@ -241,7 +237,7 @@ Public NotInheritable Class Program
     ''' </summary>
     Private Shared Sub Activate()
 
-        If Not Program.ms_awAppWatcher.ApplicationRunning Then
+        If Not ms_awAppWatcher.ApplicationRunning Then
 
             ' Set up objects for scale and emulator.
             ' Only open them while the watched application is not running.

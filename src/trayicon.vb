@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Owns the tray icon and its menu. It raises events instead of acting, and the owner sets
-''' Enabled1 and Active to change the icon.
+''' Enabled and Active to change the icon.
 ''' </summary>
 Public Class TrayIcon
     Implements IDisposable
@@ -36,15 +36,15 @@ Public Class TrayIcon
 
 #End Region
 
-#Region "Privater Felder"
+#Region "Private fields"
 
     Private WithEvents m_niTrayIcon As NotifyIcon
     Private WithEvents m_mnuSettings As ToolStripMenuItem
     Private WithEvents m_mnuEnableDisable As ToolStripMenuItem
     Private WithEvents m_mnuExit As ToolStripMenuItem
 
-    Private m_blnEnabled1 As Boolean
-    Private m_blnEnabled2 As Boolean
+    Private m_blnEnabled As Boolean
+    Private m_blnApplicationStopped As Boolean
     Private m_blnActive As Boolean
 
 #End Region
@@ -57,27 +57,27 @@ Public Class TrayIcon
 
 #Region "Properties"
 
-    Public Property Enabled1 As Boolean
+    Public Property Enabled As Boolean
         Get
-            Return Me.m_blnEnabled1
+            Return Me.m_blnEnabled
         End Get
         Set(value As Boolean)
             ' The icon and menu are updated only on a change. Because the setter touches them,
             ' set it from the UI thread.
-            If Not Object.Equals(Me.m_blnEnabled1, value) Then
-                Me.m_blnEnabled1 = value
+            If Me.m_blnEnabled <> value Then
+                Me.m_blnEnabled = value
                 Me.UpdateIcon()
             End If
         End Set
     End Property
 
-    Public Property Enabled2 As Boolean
+    Public Property ApplicationStopped As Boolean
         Get
-            Return Me.m_blnEnabled2
+            Return Me.m_blnApplicationStopped
         End Get
         Set(value As Boolean)
-            If Not Object.Equals(Me.m_blnEnabled2, value) Then
-                Me.m_blnEnabled2 = value
+            If Me.m_blnApplicationStopped <> value Then
+                Me.m_blnApplicationStopped = value
                 Me.UpdateIcon()
             End If
         End Set
@@ -88,7 +88,7 @@ Public Class TrayIcon
             Return Me.m_blnActive
         End Get
         Set(value As Boolean)
-            If Not Object.Equals(Me.m_blnActive, value) Then
+            If Me.m_blnActive <> value Then
                 Me.m_blnActive = value
                 Me.UpdateIcon()
             End If
@@ -97,7 +97,7 @@ Public Class TrayIcon
 
 #End Region
 
-#Region "Methoden"
+#Region "Methods"
 
     Public Sub New()
         Dim cmContextMenu As New ContextMenuStrip
@@ -113,7 +113,7 @@ Public Class TrayIcon
 
         Me.m_mnuEnableDisable = New ToolStripMenuItem
         ' UpdateIcon in the constructor replaces this text at once, with "Enable" because
-        ' Enabled1 starts False.
+        ' Enabled starts False.
         Me.m_mnuEnableDisable.Text = "&Disable"
         cmContextMenu.Items.Add(Me.m_mnuEnableDisable)
 
@@ -150,11 +150,11 @@ Public Class TrayIcon
     End Sub
 
     ''' <summary>
-    ''' Enabled1 chooses Play or Pause, and Active chooses Green or Red. The menu text names the
+    ''' Enabled chooses Play or Pause, and Active chooses Green or Red. The menu text names the
     ''' action that clicking would take.
     ''' </summary>
     Private Sub UpdateIcon()
-        If Me.m_blnEnabled1 Then
+        If Me.m_blnEnabled Then
             If Me.m_blnActive Then
                 Me.m_niTrayIcon.Icon = My.Resources.IconGreenPlay
             Else

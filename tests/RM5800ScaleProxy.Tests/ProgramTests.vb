@@ -216,7 +216,7 @@ Public Class ProgramMainTests
                     Function()
                         Dim niIcon As NotifyIcon = GetMember(GetMember(GetType(Program), "ms_tiTrayIcon"), "m_niTrayIcon")
                         blnIconVisible = niIcon.Visible
-                        blnNoPointOfSale = GetMember(GetType(Program), "ms_tiTrayIcon").Enabled2
+                        blnNoPointOfSale = GetMember(GetType(Program), "ms_tiTrayIcon").ApplicationStopped
                         strMenu = String.Join("|", niIcon.ContextMenuStrip.Items.Cast(Of ToolStripItem).Select(Function(tsiItem) tsiItem.Text))
                         Dim tWatchdog As Timer = GetMember(GetType(Program), "ms_tWatchdog")
                         intWatchdogInterval = If(tWatchdog.Enabled, tWatchdog.Interval, 0)
