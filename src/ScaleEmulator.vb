@@ -19,18 +19,18 @@ Public Class ScaleEmulator
 
     Private m_decWeight As Decimal
     Private m_ssScaleStatus As ScaleStatus
-    Private WithEvents m_tTimer As System.Threading.Timer
+    Private m_tTimer As System.Threading.Timer
     Private m_blnDisposed As Boolean
 
 #End Region
 
-#Region "Accessible fields"
+#Region "Events"
 
     Public Event ActiveChanged As EventHandler
 
 #End Region
 
-#Region "Priviate fields"
+#Region "Private fields"
 
     ''' <summary>
     ''' Guards weight, status and m_blnActive, which the caller, the output thread and the
@@ -162,7 +162,6 @@ Public Class ScaleEmulator
 
     Private Sub OutputThread()
         Try
-            Dim ofOutputFormat As OutputFormat = Me.OutputFormat
             While True
                 Me.SetActive(True)
                 ' Index 0 is a timer tick and 1 is the exit request. When both are set,
@@ -179,7 +178,7 @@ Public Class ScaleEmulator
                         End SyncLock
                         ' Tare is always 0 and stability always True here, so the tare flag is
                         ' never sent and SingleLine always begins "ST,NT".
-                        Dim abytOutputData() As Byte = GetScaleDataBytes(decWeight, 0, True, ssScaleStatus, ofOutputFormat)
+                        Dim abytOutputData() As Byte = GetScaleDataBytes(decWeight, 0, True, ssScaleStatus, Me.OutputFormat)
                         ' A write error ends the loop. Finally then deactivates, so Active
                         ' goes False until the next OnWatchdog.
                         Me.m_spPort.Write(abytOutputData, 0, abytOutputData.Length)
@@ -199,7 +198,7 @@ Public Class ScaleEmulator
         SyncLock Me.m_objSyncRoot
             ' The change is decided under the lock, but the event is raised outside it, so
             ' handler code never runs while holding it.
-            If Not Object.Equals(Me.m_blnActive, blnActive) Then
+            If Me.m_blnActive <> blnActive Then
                 Me.m_blnActive = blnActive
                 blnPostEvent = True
             End If
@@ -214,7 +213,7 @@ Public Class ScaleEmulator
         If Me.m_scSyncContext IsNot Nothing Then
             ' Post is asynchronous, so by the time a handler runs, Active may have changed
             ' again. Handlers should read Active.
-            Me.m_scSyncContext.Post(Sub(a0)
+            Me.m_scSyncContext.Post(Sub(state)
                                         RaiseEvent ActiveChanged(Me, EventArgs.Empty)
                                     End Sub, Nothing)
         Else
@@ -228,42 +227,42 @@ Public Class ScaleEmulator
     ''' </summary>
     Private Function GetScaleDataBytes(decWeight As Decimal, decTare As Decimal, blnIsStable As Boolean, ssScaleStatus As ScaleStatus, ofOutputFormat As OutputFormat) As Byte()
         Dim strResult As String
-        Dim cDataByte1, cDataByte2 As Byte
-        Dim Strings(2) As String
+        Dim bytStatus1, bytStatus2 As Byte
+        Dim astrLines(2) As String
         'This code is very crude to get something to work, it should be much more efficient
         Select Case ofOutputFormat
             Case OutputFormat.Standard
-                cDataByte1 = &H40
-                If decTare <> 0 Then cDataByte1 = cDataByte1 Or &H2 'Tare subtracted from weight
+                bytStatus1 = &H40
+                If decTare <> 0 Then bytStatus1 = bytStatus1 Or &H2 'Tare subtracted from weight
 
-                cDataByte2 = &H40
-                If decWeight < 0 OrElse ssScaleStatus = ScaleStatus.Underflow Then cDataByte2 = cDataByte2 Or &H4 'negative
-                If blnIsStable Then cDataByte2 = cDataByte2 Or &H2 'stable
-                If decWeight + decTare = 0 Then cDataByte2 = cDataByte2 Or &H1 'zero
+                bytStatus2 = &H40
+                If decWeight < 0 OrElse ssScaleStatus = ScaleStatus.Underflow Then bytStatus2 = bytStatus2 Or &H4 'negative
+                If blnIsStable Then bytStatus2 = bytStatus2 Or &H2 'stable
+                If decWeight + decTare = 0 Then bytStatus2 = bytStatus2 Or &H1 'zero
 
                 ' Overflow and underflow replace the whole second byte, dropping the flags set
                 ' above.
                 If ssScaleStatus = ScaleStatus.Overflow Then
-                    cDataByte2 = &H68
+                    bytStatus2 = &H68
                 End If
 
                 If ssScaleStatus = ScaleStatus.Underflow Then
-                    cDataByte2 = &H74
+                    bytStatus2 = &H74
                 End If
 
-                Strings(0) = $"{Chr(cDataByte1)}{Chr(cDataByte2)}{vbCr}"
-                Strings(1) = $"0{decWeight:00.000}{vbCr}"
-                Strings(2) = $"4{decTare:00.000}{vbCr}"
+                astrLines(0) = $"{Chr(bytStatus1)}{Chr(bytStatus2)}{vbCr}"
+                astrLines(1) = $"0{decWeight:00.000}{vbCr}"
+                astrLines(2) = $"4{decTare:00.000}{vbCr}"
 
                 ' Only the weight line is replaced; the tare line is still sent.
                 If ssScaleStatus = ScaleStatus.Underflow Then
-                    Strings(1) = $"0    UF{vbCr}"
+                    astrLines(1) = $"0    UF{vbCr}"
                 End If
 
                 If ssScaleStatus = ScaleStatus.Overflow Then
-                    Strings(1) = $"0    OF{vbCr}"
+                    astrLines(1) = $"0    OF{vbCr}"
                 End If
-                strResult = String.Join("", Strings) & vbLf
+                strResult = String.Join("", astrLines) & vbLf
             Case OutputFormat.SingleLine
                 'Get the weight into a fixed-length string:
                 strResult = $"{If(blnIsStable, "ST", "US")},{If(decTare <> 0, "GS", "NT")},{If(decWeight >= 0, "+", "-")}{Math.Abs(decWeight):0000.00}  kg{vbCr}{vbLf}"
@@ -271,7 +270,7 @@ Public Class ScaleEmulator
                 ' An unknown format still produces output, as an error line.
                 strResult = $"Invalid format{vbCrLf}"
         End Select
-        Return AsciiEncoding.ASCII.GetBytes(strResult)
+        Return Encoding.ASCII.GetBytes(strResult)
     End Function
 
 #End Region
