@@ -12,12 +12,12 @@ Public MustInherit Class ScaleBase
 	Public Event ActiveChanged As EventHandler
 #End Region
 
-#Region "Public Proeprties"
+#Region "Public Properties"
 	Public MustOverride ReadOnly Property Active As Boolean
 	Public MustOverride Sub OnWatchdog()
 #End Region
 
-#Region "Protected Member Variables"
+#Region "Private Member Variables"
 	Private m_scSyncContext As SynchronizationContext
 #End Region
 
@@ -27,7 +27,7 @@ Public MustInherit Class ScaleBase
 	End Sub
 #End Region
 
-#Region "Protected Methods "
+#Region "Protected Methods"
 	Protected Sub OnActiveChanged()
 		If m_scSyncContext IsNot Nothing Then
 			' Post is asynchronous. Handlers run later on the captured thread, and Active may have

@@ -15,7 +15,7 @@ Public Class frmSettings
     Private Sub ComboBox_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOutputComPort.SelectedIndexChanged, cmbOutputFormat.SelectedIndexChanged
 
         ' OK needs both a port and a format selected.
-        Me.butOk.Enabled = (Me.cmbOutputComPort.SelectedIndex >= 0 AndAlso Not Me.cmbOutputFormat.SelectedIndex < 0)
+        Me.butOk.Enabled = (Me.cmbOutputComPort.SelectedIndex >= 0 AndAlso Me.cmbOutputFormat.SelectedIndex >= 0)
 
     End Sub
 
