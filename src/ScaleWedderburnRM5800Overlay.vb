@@ -352,17 +352,17 @@ Partial Public Class ScaleWedderburnRM5800Overlay
 
         Private Function ReadPacket() As Packet
             'Read type/record num
-            Dim abyData, bytRecordNum As Byte
+            Dim bytData, bytRecordNum As Byte
             Dim aFields As List(Of String)
             Dim field As StringBuilder
 
             Dim lst As List(Of Byte) = New List(Of Byte)
             ' The first byte decides the packet type: ACK, NAK, STX to start a data frame, or
             ' anything else for Invalid.
-            abyData = m_npcPipe.ReadByte(READ_TIMEOUT_MS)
-            lst.Add(abyData)
+            bytData = m_npcPipe.ReadByte(READ_TIMEOUT_MS)
+            lst.Add(bytData)
 
-            Select Case abyData
+            Select Case bytData
                 Case ACK
                     WriteLog("Receive: ", lst.ToArray)
                     ' ACK and NAK carry no record, so RecordNum is 0 and Fields is Nothing.
@@ -377,13 +377,13 @@ Partial Public Class ScaleWedderburnRM5800Overlay
                     field = New StringBuilder
                     aFields = New List(Of String)
                     Do
-                        abyData = m_npcPipe.ReadByte(READ_TIMEOUT_MS)
-                        lst.Add(abyData)
+                        bytData = m_npcPipe.ReadByte(READ_TIMEOUT_MS)
+                        lst.Add(bytData)
 
                         ' ESC ends a field and ETX ends the last one, so ESC directly before ETX
                         ' leaves an empty final field. The loop ends only at ETX or when ReadByte
                         ' throws.
-                        Select Case abyData
+                        Select Case bytData
                             Case ESC
                                 aFields.Add(field.ToString)
                                 field.Clear()
@@ -395,7 +395,7 @@ Partial Public Class ScaleWedderburnRM5800Overlay
                                 Exit Do
 
                             Case Else
-                                field.Append(Chr(abyData))
+                                field.Append(Chr(bytData))
                         End Select
                     Loop
 
@@ -418,14 +418,6 @@ Partial Public Class ScaleWedderburnRM5800Overlay
         End Function
 
         Private Sub WriteLog(strHeader As String, abytData() As Byte)
-            Const EOT As Byte = &H4
-            Const ENQ As Byte = &H5
-            Const STX As Byte = &H2
-            Const ETX As Byte = &H3
-            Const ACK As Byte = &H6
-            Const ESC As Byte = &H1B
-            Const NAK As Byte = &H15
-
             Dim lst As List(Of String) = New List(Of String)
 
             If Not abytData Is Nothing Then
@@ -501,7 +493,7 @@ Partial Public Class ScaleWedderburnRM5800Overlay
 
     Private m_objSyncRoot As Object
     Private m_rsdScaleDriver As RM5800ScaleDriver
-    Private WithEvents m_tEnquireTimer As System.Threading.Timer
+    Private m_tEnquireTimer As System.Threading.Timer
     Private m_mEnquireMutex As Mutex
     Private m_blnActive As Boolean
     Private m_blnDisposed As Boolean
