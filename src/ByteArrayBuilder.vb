@@ -72,7 +72,7 @@ Public Class ByteArrayBuilder
         ' Length.
         Array.Copy(Me.m_abytBuffer, 1, Me.m_abytBuffer, 0, Me.m_intFullness - 1)
         Me.m_intFullness -= 1
-        Return CInt(bytValue)
+        Return bytValue
     End Function
 
     Public Sub Remove(intLength As Integer)
